@@ -48,6 +48,7 @@ Public Class clsConsole
   ''' </summary>
   Private WithEvents tmrBlockMove As New Timers.Timer
   Private Const iBlockMoveInterval As Integer = 5000
+  Private ReadOnly oDataLock As New Object
   ''' <summary>
   ''' Sets only the row count of the column text in fields 10 to 29 and 170. The per-row blocks from
   ''' 30 to 180 are always ten wide.
@@ -418,7 +419,9 @@ Public Class clsConsole
         ' starts a packet.
         rs = ReadState.EndReached
 
-        ValidatePacket(myBytes)
+        SyncLock oDataLock
+          ValidatePacket(myBytes)
+        End SyncLock
 
       Case Else
         If rs = ReadState.InPacket And Not rs = ReadState.EndReached Then
@@ -1058,7 +1061,7 @@ Public Class clsConsole
           'We have a driver object and the details.. add to list
           'check if list is null or empty
           If lRaceField IsNot Nothing Then
-            If lRaceField.Count > 0 Then
+            If lRaceField.Count > 0 Or iPos > 1 Then
               If lRaceField.Count >= iPos Then
                 'just update the one in the list.
                 lRaceField(iPos - 1) = rr
@@ -1248,7 +1251,7 @@ Public Class clsConsole
           'We have a driver object and the details.. add to list
           'check if list is null or empty
           If lPracticeField IsNot Nothing Then
-            If lPracticeField.Count > 0 Then
+            If lPracticeField.Count > 0 Or iPos > 1 Then
               If lPracticeField.Count >= iPos Then
                 'just update the one in the list.
                 lPracticeField(iPos - 1) = rr
@@ -1431,14 +1434,20 @@ Public Class clsConsole
 #Region "TimerEvent"
   ''' <summary>
   ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so DataReady arrives both from
-  ''' this thread and from whichever thread calls PassByte, and both write Data_Fields. Stopping
-  ''' first keeps a slow build from overlapping the next tick.
+  ''' this thread and from whichever thread calls PassByte. Both hold oDataLock while they read the
+  ''' lists, write Data_Fields and raise DataReady. Stopping first keeps a slow build from
+  ''' overlapping the next tick.
   ''' </summary>
   Private Sub tmrBlockMove_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrBlockMove.Elapsed
     tmrBlockMove.[Stop]()
-    BuildPracticeColumns()
-    BuildRaceColumns()
-    tmrBlockMove.Start()
+    Try
+      SyncLock oDataLock
+        BuildPracticeColumns()
+        BuildRaceColumns()
+      End SyncLock
+    Finally
+      tmrBlockMove.Start()
+    End Try
   End Sub
 
   Private Sub BuildPracticeColumns()
@@ -1756,7 +1765,7 @@ Public Class clsConsole
                             sF = Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(s2(0).ToLower.Trim)
                             sL = Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(s2(1).ToLower.Trim)
 
-                            sLastN = sF & sL
+                            sLastN = sF & "'" & sL
                           End If
                         End If
                       End If

@@ -124,6 +124,13 @@ Public Class ConsoleTests
     b.Feed("$G,5,""R1"",4,""00:02:00""")
     Assert.Equal("*", b.F(104))
     Assert.Equal({"5", "J"}, {b.F(181), b.F(187)})
+
+    ' A first position above one keeps the slots before it blank for their own drivers.
+    b = New Board
+    b.Feed(JohnSmith, AnnLee, "$G,2,""R2"",3,""1:00""")
+    Assert.Equal({"1", "", "2", "8"}, {b.F(100), b.F(110), b.F(101), b.F(111)})
+    b.Feed("$G,1,""R1"",3,""1:00""")
+    Assert.Equal({"7", "8"}, {b.F(110), b.F(111)})
   End Sub
 
   <Fact>
@@ -136,6 +143,10 @@ Public Class ConsoleTests
     Assert.Equal("*", b.F(32))
     Assert.Equal({"2", "2", "01:03.0", "J", "Smith", "7"},
                  {b.F(184), b.F(185), b.F(186), b.F(187), b.F(188), b.F(189)})
+
+    b = New Board
+    b.Feed(JohnSmith, AnnLee, "$H,2,""R2"",4,""1:00""")
+    Assert.Equal({"1", "", "2", "8"}, {b.F(30), b.F(40), b.F(31), b.F(41)})
   End Sub
 
   <Fact>
