@@ -383,14 +383,14 @@ Public Class clsConsole
 
   End Sub
 
-  Private myINI As Boolean
+  Private myInitialized As Boolean
 
   Public Property Initialized() As Boolean
     Get
-      Return myINI
+      Return myInitialized
     End Get
     Set(ByVal value As Boolean)
-      myINI = value
+      myInitialized = value
     End Set
   End Property
 
@@ -1340,7 +1340,7 @@ Public Class clsConsole
     'Last lap Time
 
     Dim sVRegNum As String = ""
-    Dim sPPos As String = ""
+    Dim sLastLapTime As String = ""
     Dim sLastLap As String = ""
     Try
       If sMSG IsNot Nothing Then
@@ -1350,23 +1350,23 @@ Public Class clsConsole
             sVRegNum = sMSG(0).Trim.Replace(Chr(34), "").Trim
           End If
           If sMSG(1) IsNot Nothing Then
-            sPPos = sMSG(1).Trim.Replace(Chr(34), "").Trim
+            sLastLapTime = sMSG(1).Trim.Replace(Chr(34), "").Trim
           End If
-          If sPPos.Trim = "" Then sPPos = "-"
+          If sLastLapTime.Trim = "" Then sLastLapTime = "-"
           If sMSG(2) IsNot Nothing Then
             sLastLap = sMSG(2).Trim.Replace(Chr(34), "").Trim
             If sLastLap.Trim = "" Then sLastLap = "-"
           End If
 
-          ' sPPos is never empty here because of the "-" default above, so only the registration
-          ' number decides whether the update happens.
-          If Not sVRegNum.Trim = "" And Not sPPos.Trim = "" Then
+          ' sLastLapTime is never empty here because of the "-" default above, so only the
+          ' registration number decides whether the update happens.
+          If Not sVRegNum.Trim = "" And Not sLastLapTime.Trim = "" Then
             Dim r As New clsDriver
             'Add driver to the list.
 
             With r
               .VehicleRegistrationNumber = sVRegNum
-              .Pass_LastLapTime = sPPos.Trim
+              .Pass_LastLapTime = sLastLapTime.Trim
             End With
 
 
