@@ -370,11 +370,7 @@ Public Class clsConsole
     End If
 
     For i As Integer = 0 To Data_Fields.Length - 1
-      If Data_Fields(i) Is Nothing Then
-        Data_Fields(i) = "#"
-      Else
-        Data_Fields(i) = "#"
-      End If
+      Data_Fields(i) = "#"
     Next
 
     'Make a timer to update the columns of data
@@ -395,17 +391,14 @@ Public Class clsConsole
   End Property
 
   Public Sub PassByte(ByVal bPass As Byte)
-    Dim bRead As Byte = bPass
-
-
-    Select Case bRead
+    Select Case bPass
       Case STX
         'DUMP The bytes captured, this is a new sentance.
         rs = ReadState.StartFound
         ' A new '$' always discards any partial packet. The buffer holds indices 0 to 512, and the
         ' '$' itself is kept at index 0 so the command field reads "$A", "$F" and so on.
         ReDim myBytes(512)
-        myBytes(0) = bRead
+        myBytes(0) = bPass
         rs = ReadState.InPacket
         iNextBytePos = 1
 
@@ -414,7 +407,7 @@ Public Class clsConsole
         'I will begin to read the string.
         'I must look for End string byte,
         If iNextBytePos = 512 Then Exit Sub 'Arg Array full
-        myBytes(iNextBytePos) = bRead
+        myBytes(iNextBytePos) = bPass
         ' EndReached stops the Case Else branch from storing further bytes until the next '$'
         ' starts a packet.
         rs = ReadState.EndReached
@@ -427,7 +420,7 @@ Public Class clsConsole
         If rs = ReadState.InPacket And Not rs = ReadState.EndReached Then
 
           If iNextBytePos = 512 Then Exit Sub
-          myBytes(iNextBytePos) = bRead
+          myBytes(iNextBytePos) = bPass
           iNextBytePos += 1
         End If
     End Select
@@ -477,7 +470,6 @@ Public Class clsConsole
   Private Function GetChecksum(ByVal b() As Byte) As Byte
     Dim tot As Integer = 0
     Dim val As Integer = 0
-    Dim bChk As Byte
     For i As Integer = 0 To b.Length - 3
       tot += b(i)
     Next
@@ -493,12 +485,10 @@ Public Class clsConsole
   ''' shifts every later field. Any exception drops the packet without notice.
   ''' </summary>
   Private Sub ParsePacket(ByVal b() As Byte)
-    Dim bError As Boolean = False
     Try
       If b IsNot Nothing Then
         If b.Length > 0 Then
-          Dim strBytes As String = ""
-          strBytes = System.Text.Encoding.ASCII.GetString(b)
+          Dim strBytes As String = Encoding.ASCII.GetString(b)
 
           Dim sFields() As String
           If strBytes IsNot Nothing Then
@@ -566,9 +556,8 @@ Public Class clsConsole
         End If
       End If
     Catch ex As Exception
-      bError = True
+
     End Try
-    If bError Then Exit Sub
 
   End Sub
 
@@ -736,18 +725,11 @@ Public Class clsConsole
   Private Sub Command_B(ByVal sMSG() As String)
 
     Try
-      Dim sTemp(4) As String
       ' sTemp is sized to Data_Fields and filled with "", so indexes line up with the field slots.
-      ReDim sTemp(Data_Fields.Length - 1)
-      Dim upto As Integer = -255
-      upto = sTemp.Length - 1
-      If Not (upto = -255) Then
-        For x As Integer = 0 To upto
-          sTemp(x) = New String("")
-
-
-        Next
-      End If
+      Dim sTemp(Data_Fields.Length - 1) As String
+      For x As Integer = 0 To sTemp.Length - 1
+        sTemp(x) = ""
+      Next
 
       Dim br As Boolean 'signals if data is different .. adds throttle to drawing.
 
@@ -792,8 +774,6 @@ Public Class clsConsole
     Try
       If sMSG IsNot Nothing Then
         If sMSG.Length >= 2 Then
-          Dim sRunClass As String = ""
-          Dim sRunMode As String = "" 'Practice, Race, etc 'race time
           If sMSG(0) IsNot Nothing And sMSG(1) IsNot Nothing Then
             ' Field 9 is written without raising DataReady. Handlers see it with the next event
             ' raised elsewhere.
@@ -856,15 +836,10 @@ Public Class clsConsole
   Private Sub Command_F(ByVal sMSG() As String)
     Dim br As Boolean 'signals if data is different .. adds throttle to drawing.
     Try
-      Dim sTemp(4) As String
-      ReDim sTemp(Data_Fields.Length - 1)
-      Dim upto As Integer = -255
-      upto = sTemp.Length - 1
-      If Not (upto = -255) Then
-        For x As Integer = 0 To upto
-          sTemp(x) = New String("")
-        Next
-      End If
+      Dim sTemp(Data_Fields.Length - 1) As String
+      For x As Integer = 0 To sTemp.Length - 1
+        sTemp(x) = ""
+      Next
 
       If sMSG IsNot Nothing Then
         If sMSG.Length >= 5 Then
@@ -1341,7 +1316,6 @@ Public Class clsConsole
 
     Dim sVRegNum As String = ""
     Dim sLastLapTime As String = ""
-    Dim sLastLap As String = ""
     Try
       If sMSG IsNot Nothing Then
         If sMSG.Length >= 3 Then
@@ -1353,10 +1327,6 @@ Public Class clsConsole
             sLastLapTime = sMSG(1).Trim.Replace(Chr(34), "").Trim
           End If
           If sLastLapTime.Trim = "" Then sLastLapTime = "-"
-          If sMSG(2) IsNot Nothing Then
-            sLastLap = sMSG(2).Trim.Replace(Chr(34), "").Trim
-            If sLastLap.Trim = "" Then sLastLap = "-"
-          End If
 
           ' sLastLapTime is never empty here because of the "-" default above, so only the
           ' registration number decides whether the update happens.
@@ -1750,7 +1720,6 @@ Public Class clsConsole
 
                       If sLastN.Contains("'") Or sLastN.Contains("`") Then
                         'do this bit twice, for the next letter cap up.
-                        Dim sIndex As Integer = -1
                         Dim s2() As String
                         If sLastN.Contains("'") Then s2 = sLastN.Split(CChar("'"))
                         If sLastN.Contains("`") Then s2 = sLastN.Split(CChar("`"))
