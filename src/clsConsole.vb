@@ -39,7 +39,7 @@ Public Class clsConsole
   Private Const ETX As Integer = &HD
   Private Const Delimiter As Integer = &H2C
 
-  Public SerialBaudRate As Integer = 9600
+  Public SerialBaudRate As Integer = SerialPortInfo._Baud
   Public mySerialPortInfo As SerialPortInfo
 
 #Region "variables"
@@ -1409,7 +1409,7 @@ Public Class clsConsole
   ''' overlapping the next tick.
   ''' </summary>
   Private Sub tmrBlockMove_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrBlockMove.Elapsed
-    tmrBlockMove.[Stop]()
+    tmrBlockMove.Stop()
     Try
       SyncLock oDataLock
         BuildPracticeColumns()
@@ -1664,7 +1664,7 @@ Public Class clsConsole
         If sName.Contains(", ") Then
           ' The split is on the first comma only, and the comma branch is taken only when ", " is
           ' present. "SMITH, JOHN" gives "John Smith" and "o'brien, pat" gives "Pat O'Brien".
-          Dim sNames() As String = sName.Split(New Char() {CChar(",")}, 2)
+          Dim sNames() As String = sName.Split(New Char() {","c}, 2)
           If sNames IsNot Nothing Then
             If sNames.Length >= 2 Then
               If Not sNames(0) Is Nothing And Not sNames(1) Is Nothing Then
@@ -1677,10 +1677,10 @@ Public Class clsConsole
                 'Add the extra catches for apostraphys in the text as previously allocated to the O'Brie names.
                 If sLastN.Contains("'") Or sLastN.Contains("`") Then 'do extra text loops.
                   Dim s2() As String
-                  If sLastN.Contains("'") Then s2 = sLastN.Split(CChar("'"))
+                  If sLastN.Contains("'") Then s2 = sLastN.Split("'"c)
                   ' When both marks are present the backtick split wins. In this branch the parts
                   ' are rejoined with "'" either way.
-                  If sLastN.Contains("`") Then s2 = sLastN.Split(CChar("`"))
+                  If sLastN.Contains("`") Then s2 = sLastN.Split("`"c)
 
 
                   If Not s2 Is Nothing Then
@@ -1708,7 +1708,7 @@ Public Class clsConsole
               If sName.Contains(" ") Then
                 ' The split is on the first space only. "MARY ANN SMITH" gives "Mary" and "Ann
                 ' Smith".
-                Dim sNames() As String = sName.Split(New Char() {CChar(" ")}, 2)
+                Dim sNames() As String = sName.Split(New Char() {" "c}, 2)
                 If sNames IsNot Nothing Then
                   If sNames.Length >= 2 Then
                     If Not sNames(0) Is Nothing And Not sNames(1) Is Nothing Then
@@ -1721,8 +1721,8 @@ Public Class clsConsole
                       If sLastN.Contains("'") Or sLastN.Contains("`") Then
                         'do this bit twice, for the next letter cap up.
                         Dim s2() As String
-                        If sLastN.Contains("'") Then s2 = sLastN.Split(CChar("'"))
-                        If sLastN.Contains("`") Then s2 = sLastN.Split(CChar("`"))
+                        If sLastN.Contains("'") Then s2 = sLastN.Split("'"c)
+                        If sLastN.Contains("`") Then s2 = sLastN.Split("`"c)
 
 
                         If Not s2 Is Nothing Then
