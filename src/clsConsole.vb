@@ -1034,28 +1034,24 @@ Public Class clsConsole
           ' before rebuilding the fields or raising DataReady.
           If rr.VehicleRegistrationNumber.Trim = "" Then Exit Sub
           'We have a driver object and the details.. add to list
-          'check if list is null or empty
+          'check if list is null
           If lRaceField IsNot Nothing Then
-            If lRaceField.Count > 0 Or iPos > 1 Then
-              If lRaceField.Count >= iPos Then
-                'just update the one in the list.
-                lRaceField(iPos - 1) = rr
-              Else
-                'Add drivers here and up to one less than the new position.
-                For I As Integer = lRaceField.Count To iPos - 1
-                  If I = iPos - 1 Then
-                    lRaceField.Add(rr)
-                  Else
-                    'add to N - 1
-                    'need the position to start at count() and go to n-1 while adding to the list. add empties if needed.
-                    Dim ee As New clsDriver
-                    lRaceField.Add(ee)
-                  End If
-                Next
-
-              End If
+            If lRaceField.Count >= iPos Then
+              'just update the one in the list.
+              lRaceField(iPos - 1) = rr
             Else
-              lRaceField.Add(rr)
+              'Add drivers here and up to one less than the new position.
+              For I As Integer = lRaceField.Count To iPos - 1
+                If I = iPos - 1 Then
+                  lRaceField.Add(rr)
+                Else
+                  'add to N - 1
+                  'need the position to start at count() and go to n-1 while adding to the list. add empties if needed.
+                  Dim ee As New clsDriver
+                  lRaceField.Add(ee)
+                End If
+              Next
+
             End If
           Else
             'list doesnt exist, make the list object and insert the data.
@@ -1224,28 +1220,24 @@ Public Class clsConsole
           If rr Is Nothing Then Exit Sub
           If rr.VehicleRegistrationNumber.Trim = "" Then Exit Sub
           'We have a driver object and the details.. add to list
-          'check if list is null or empty
+          'check if list is null
           If lPracticeField IsNot Nothing Then
-            If lPracticeField.Count > 0 Or iPos > 1 Then
-              If lPracticeField.Count >= iPos Then
-                'just update the one in the list.
-                lPracticeField(iPos - 1) = rr
-              Else
-                'Add drivers here and up to one less than the new position.
-                For I As Integer = lPracticeField.Count To iPos - 1
-                  If I = iPos - 1 Then
-                    lPracticeField.Add(rr)
-                  Else
-                    'add to N - 1
-                    'need the position to start at count() and go to n-1 while adding to the list. add empties if needed.
-                    Dim ee As New clsDriver
-                    lPracticeField.Add(ee)
-                  End If
-                Next
-
-              End If
+            If lPracticeField.Count >= iPos Then
+              'just update the one in the list.
+              lPracticeField(iPos - 1) = rr
             Else
-              lPracticeField.Add(rr)
+              'Add drivers here and up to one less than the new position.
+              For I As Integer = lPracticeField.Count To iPos - 1
+                If I = iPos - 1 Then
+                  lPracticeField.Add(rr)
+                Else
+                  'add to N - 1
+                  'need the position to start at count() and go to n-1 while adding to the list. add empties if needed.
+                  Dim ee As New clsDriver
+                  lPracticeField.Add(ee)
+                End If
+              Next
+
             End If
           Else
             'list doesnt exist, make the list object and insert the data.
